@@ -1,5 +1,8 @@
-' Test helper: the sample door databases (stubs/sample), made anew in a temporary folder.
+' Test helper: the sample door databases (stubs/sample), made anew in a temporary folder, and
+' the SQL Server stand-in serving them.
 Friend Class Sample
+    Implements IDisposable
+
     Public Shared ReadOnly Stubs As String = FindStubs(AppDomain.CurrentDomain.BaseDirectory)
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
@@ -12,6 +15,31 @@ Friend Class Sample
             Return Path.Combine(Folder, "door.mdb")
         End Get
     End Property
+
+    ' Starts the SQL Server stand-in on a free port over this folder; returns its address.
+    Public Function StartServer() As String
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        Dim iPort = DirectCast(oListener.LocalEndpoint, Net.IPEndPoint).Port
+        oListener.Stop()
+        mServer = Run("python3", Path.Combine(Stubs, "sqlserver.py"), Folder, "--port", iPort.ToString())
+        For i As Integer = 1 To 100
+            Try
+                Using oClient As New Net.Sockets.TcpClient("127.0.0.1", iPort)
+                End Using
+                Exit For
+            Catch ex As Net.Sockets.SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Return "127.0.0.1," & iPort
+    End Function
+
+    Private mServer As Process
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If mServer IsNot Nothing AndAlso Not mServer.HasExited Then mServer.Kill()
+    End Sub
 
     Public Shared Function Run(sProgram As String, ParamArray aArgs() As String) As Process
         Return Process.Start(New ProcessStartInfo(sProgram, String.Join(" ", aArgs.Select(Function(s) """" & s & """"))) With {.UseShellExecute = False})
