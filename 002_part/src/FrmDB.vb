@@ -973,6 +973,7 @@ ExitTransform:
             oCmd.ExecuteNonQuery()
             If bDefaultTable Then
                 oCmd.CommandText = "Update " & sTableName & " Set " & sAccessName & " = " & sIDName
+                oCmd.ExecuteNonQuery()
             End If
         End If
 
