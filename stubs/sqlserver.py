@@ -16,14 +16,12 @@ import socket
 import socketserver
 import sqlite3
 import struct
-import threading
 import zlib
 
 COLLATION = bytes.fromhex("0904d00034")  # Latin1_General_CI_AS
 EPOCH = datetime.datetime(1900, 1, 1)
-INTN, BITN, FLTN, DATETIMN, NVARCHAR, BIGVARCHAR = 0x26, 0x68, 0x6D, 0x6F, 0xE7, 0xA7
+INTN, BITN, FLTN, DATETIMN, NVARCHAR = 0x26, 0x68, 0x6D, 0x6F, 0xE7
 BIGBINARY, BIGVARBINARY = 0xAD, 0xA5
-FIXED = {0x30: 1, 0x32: 1, 0x34: 2, 0x38: 4, 0x7F: 8, 0x3E: 8, 0x3B: 4, 0x3D: 8}  # fixed-length types
 DONE_MORE, DONE_ERROR, DONE_COUNT = 0x01, 0x02, 0x10
 
 
@@ -35,21 +33,26 @@ class SqlError(Exception):
 
 # ---- T-SQL into SQLite -------------------------------------------------------------------
 
+def bare(name):
+    """A table's name without brackets and schema."""
+    return re.sub(r"(?i)^dbo\.", "", str(name).replace("[", "").replace("]", ""))
+
+
 def object_id(name):
-    return zlib.crc32(re.sub(r"[\[\]]|^dbo\.", "", str(name)).lower().encode()) & 0x7FFFFFFF
+    return zlib.crc32(bare(name).lower().encode()) & 0x7FFFFFFF
 
 
 def to_binary(value, size):
     if value is None:
         return None
-    data = value.encode("utf-16-le") if isinstance(value, str) else bytes(value) if isinstance(value, bytes) else str(value).encode("utf-16-le")
+    data = value if isinstance(value, bytes) else str(value).encode("utf-16-le")
     return data[:size].ljust(size, b"\0")
 
 
 def to_nchar(value, size):
     if value is None:
         return None
-    text = bytes(value).decode("utf-16-le", "replace") if isinstance(value, bytes) else str(value)
+    text = value.decode("utf-16-le", "replace") if isinstance(value, bytes) else str(value)
     return text[:size].ljust(size)
 
 
@@ -188,21 +191,12 @@ class Reader:
         return self.take(2 * self.unpack("<B")).decode("utf-16-le")
 
     def type_info(self):
-        """Reads a TYPE_INFO; returns (type, size, scale)."""
+        """Reads the TYPE_INFO of a type this server declares (SqlClient sends those back)."""
         tds = self.unpack("<B")
-        if tds in FIXED:
-            return tds, FIXED[tds], 0
-        if tds in (INTN, BITN, FLTN, DATETIMN, 0x6E):
-            return tds, self.unpack("<B"), 0
-        if tds in (0x6A, 0x6C):  # decimal, numeric: size, precision, scale
-            size, _, scale = struct.unpack("<BBB", self.take(3))
-            return tds, size, scale
-        if tds in (0x28, 0x29, 0x2A, 0x2B):  # date, time, datetime2, datetimeoffset
-            return tds, 0, 0 if tds == 0x28 else self.unpack("<B")
-        size = self.unpack("<H")
-        if tds in (NVARCHAR, BIGVARCHAR, 0xEF, 0xAF):
+        size = self.unpack("<B") if tds in (INTN, BITN, FLTN, DATETIMN) else self.unpack("<H")
+        if tds == NVARCHAR:
             self.take(5)
-        return tds, size, 0
+        return tds, size
 
     def plp(self):
         total = self.unpack("<Q")
@@ -215,44 +209,29 @@ class Reader:
                 return out
             out += self.take(n)
 
-    def value(self, tds, size, scale):
-        if tds in FIXED:
-            n = size
-        elif tds in (NVARCHAR, BIGVARCHAR, 0xEF, 0xAF, BIGBINARY, BIGVARBINARY):
-            if size == 0xFFFF:
-                raw = self.plp()
-                return raw.decode("utf-16-le") if raw is not None and tds in (NVARCHAR, 0xEF) else raw
-            n = self.unpack("<H")
-            if n == 0xFFFF:
-                return None
-        else:
+    def value(self, tds, size):
+        if tds in (INTN, BITN, FLTN, DATETIMN):
             n = self.unpack("<B")
             if n == 0:
                 return None
+        elif size == 0xFFFF:
+            raw = self.plp()
+            return raw.decode("utf-16-le") if raw is not None and tds == NVARCHAR else raw
+        else:
+            n = self.unpack("<H")
+            if n == 0xFFFF:
+                return None
         raw = self.take(n)
-        if tds in (INTN, 0x30, 0x34, 0x38, 0x7F):
-            return int.from_bytes(raw, "little", signed=tds != 0x30)
-        if tds in (BITN, 0x32):
-            return raw[0]
-        if tds in (FLTN, 0x3E, 0x3B):
+        if tds in (INTN, BITN):
+            return int.from_bytes(raw, "little", signed=True)
+        if tds == FLTN:
             return struct.unpack("<d" if n == 8 else "<f", raw)[0]
-        if tds in (DATETIMN, 0x3D):
-            days, ticks = struct.unpack("<iI", raw) if n == 8 else struct.unpack("<HH", raw)
-            when = EPOCH + datetime.timedelta(days=days, seconds=ticks / 300 if n == 8 else ticks * 60)
+        if tds == DATETIMN:
+            days, ticks = struct.unpack("<iI", raw)
+            when = EPOCH + datetime.timedelta(days=days, seconds=ticks / 300)
             return when.isoformat(" ", "milliseconds" if when.microsecond else "seconds")
-        if tds in (0x6A, 0x6C):
-            return (1 if raw[0] else -1) * int.from_bytes(raw[1:], "little") / 10 ** scale
-        if tds in (0x6E,):
-            return struct.unpack("<q", raw[4:] + raw[:4])[0] / 10000 if n == 8 else struct.unpack("<i", raw)[0] / 10000
-        if tds in (0x28, 0x2A):
-            days = int.from_bytes(raw[-3:], "little")
-            units = int.from_bytes(raw[:-3], "little") if tds == 0x2A else 0
-            when = datetime.datetime(1, 1, 1) + datetime.timedelta(days=days, microseconds=units * 10 ** (6 - scale) if scale <= 6 else units // 10 ** (scale - 6))
-            return when.isoformat(" ", "milliseconds" if when.microsecond else "seconds")
-        if tds in (NVARCHAR, 0xEF):
+        if tds == NVARCHAR:
             return raw.decode("utf-16-le")
-        if tds in (BIGVARCHAR, 0xAF):
-            return raw.decode("latin-1")
         return raw
 
 
@@ -260,6 +239,7 @@ class Reader:
 
 class Session(socketserver.BaseRequestHandler):
     def setup(self):
+        self.request.setsockopt(socket.IPPROTO_TCP, socket.TCP_NODELAY, 1)
         self.packet_size, self.db, self.fmtonly, self.browse, self.bulk_table = 4096, None, False, False, None
 
     # packets
@@ -400,13 +380,14 @@ class Session(socketserver.BaseRequestHandler):
             return b"", None
         collations = re.match(r"(?i)exec\s+\.*sp_tablecollations_\d+\s+N?'(.*)'", sql)
         if collations:
-            table = re.sub(r"[\[\]]|^dbo\.", "", collations.group(1), flags=re.I)
-            rows = [(c[0] + 1, c[1], None, None) for c in self.db.execute("PRAGMA table_info('%s')" % table)]
+            table = bare(collations.group(1))
+            rows = [(c[0] + 1, c[1], None, "Latin1_General_CI_AS" if column_type(c[2], None)[0] == NVARCHAR else None)
+                    for c in self.db.execute("PRAGMA table_info('%s')" % table)]
             return self.result(["colid", "name", "tds_collation", "collation_name"], rows, {
                 "colid": ("int", False), "name": ("nvarchar(128)", False), "tds_collation": ("binary(5)", False), "collation_name": ("nvarchar(128)", False)}), len(rows)
         bulk = re.match(r"(?is)insert\s+bulk\s+([\w\[\]\.]+)", sql)
         if bulk:
-            self.bulk_table = re.sub(r"[\[\]]|^dbo\.", "", bulk.group(1), flags=re.I)
+            self.bulk_table = bare(bulk.group(1))
             return b"", None
         constraint = re.match(r"(?is)alter\s+table\s+\[?(\w+)\]?\s+drop\s+(?!column\b)\[?(\w+)\]?\s*$", sql)
         if constraint:
@@ -425,19 +406,18 @@ class Session(socketserver.BaseRequestHandler):
         if cursor.description is None:
             return b"", cursor.rowcount if cursor.rowcount >= 0 else None
         rows = [] if self.fmtonly else cursor.fetchall()
-        return self.result([d[0] for d in cursor.description], rows, self.declared(sql)), len(rows)
+        return self.result([d[0] for d in cursor.description], rows, *self.declared(sql)), len(rows)
 
     def declared(self, sql):
         """Declared type and identity of each column of the table a SELECT reads."""
         table = re.search(r"(?i)\bfrom\s+\[?(\w+)\]?", sql)
         if not table:
-            return {}
+            return {}, None
         row = self.db.execute("SELECT sql FROM sqlite_master WHERE type = 'table' AND name = ? COLLATE NOCASE", (table.group(1),)).fetchone()
         autoincrement = row is not None and "AUTOINCREMENT" in row[0].upper()
-        self.table = table.group(1)
-        return {c[1]: (c[2], autoincrement and c[5] == 1) for c in self.db.execute("PRAGMA table_info('%s')" % table.group(1))}
+        return {c[1]: (c[2], autoincrement and c[5] == 1) for c in self.db.execute("PRAGMA table_info('%s')" % table.group(1))}, table.group(1)
 
-    def result(self, names, rows, declared):
+    def result(self, names, rows, declared, table=None):
         columns = []
         for i, name in enumerate(names):
             decl, identity = declared.get(name, (None, False))
@@ -445,9 +425,9 @@ class Session(socketserver.BaseRequestHandler):
             columns.append((tds, size, identity))
         meta = struct.pack("<BH", 0x81, len(columns))
         for (tds, size, identity), name in zip(columns, names):
-            meta += struct.pack("<IH", 0, 0x10 if identity else 0x05) + type_info(tds, size) + b_varchar(name)
+            meta += struct.pack("<IH", 0, 0x11 if identity else 0x09) + type_info(tds, size) + b_varchar(name)
         if self.browse and declared:
-            tab = b"\x01" + us_varchar(self.table)
+            tab = b"\x01" + us_varchar(table)
             meta += struct.pack("<BH", 0xA4, len(tab)) + tab
             info = b"".join(bytes([i + 1, 1 if n in declared else 0, (0x08 if declared.get(n, (0, 0))[1] else 0) | (0 if n in declared else 0x04)]) for i, n in enumerate(names))
             meta += struct.pack("<BH", 0xA5, len(info)) + info
@@ -457,14 +437,13 @@ class Session(socketserver.BaseRequestHandler):
 
     def rpc(self, r):
         length = r.unpack("<H")
-        name = "sp_executesql" if length == 0xFFFF and r.unpack("<H") == 10 else r.take(2 * length).decode("utf-16-le") if length != 0xFFFF else "?"
+        name = ("sp_executesql" if r.unpack("<H") == 10 else "?") if length == 0xFFFF else r.take(2 * length).decode("utf-16-le")
         r.take(2)
         params = []
         while r.pos < len(r.data):
             pname = r.b_varchar()
             r.take(1)
-            tds, size, scale = r.type_info()
-            params.append((pname.lstrip("@"), r.value(tds, size, scale)))
+            params.append((pname.lstrip("@"), r.value(*r.type_info())))
         if name.lower() != "sp_executesql":
             raise SqlError(2812, "Could not find stored procedure '%s'." % name)
         out = self.batch(params[0][1], dict(params[2:]), 0xFF)
@@ -492,9 +471,8 @@ class Session(socketserver.BaseRequestHandler):
                     r.take(6)
                     columns.append(r.type_info())
                     names.append(r.b_varchar())
-            elif token in (0xD1, 0xD2):
-                nulls = r.take((len(columns) + 7) // 8) if token == 0xD2 else bytes(len(columns))
-                values = [None if nulls[i // 8] >> (i % 8) & 1 else r.value(*c) for i, c in enumerate(columns)]
+            elif token == 0xD1:
+                values = [r.value(*c) for c in columns]
                 self.db.execute("INSERT INTO [%s] (%s) VALUES (%s)" % (self.bulk_table, ", ".join("[%s]" % n for n in names), ", ".join("?" * len(names))), values)
                 count += 1
             else:

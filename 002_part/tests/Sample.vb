@@ -39,7 +39,20 @@ Friend Class Sample
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If mServer IsNot Nothing AndAlso Not mServer.HasExited Then mServer.Kill()
+        If mServer IsNot Nothing Then mServer.WaitForExit()
+        Directory.Delete(Folder, True)
     End Sub
+
+    ' The first value that a query gives on one of the sample's files (door.mdb or door.db).
+    Public Function Scalar(sFile As String, sSql As String) As Object
+        Using oConnection As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Path.Combine(Folder, sFile))
+            oConnection.Open()
+            Using oCommand = oConnection.CreateCommand()
+                oCommand.CommandText = sSql
+                Return oCommand.ExecuteScalar()
+            End Using
+        End Using
+    End Function
 
     Public Shared Function Run(sProgram As String, ParamArray aArgs() As String) As Process
         Return Process.Start(New ProcessStartInfo(sProgram, String.Join(" ", aArgs.Select(Function(s) """" & s & """"))) With {.UseShellExecute = False})

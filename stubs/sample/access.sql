@@ -1,7 +1,7 @@
 -- The Access side of the sample (door.mdb): IDs that SQL Server will renumber.
 INSERT INTO UserList VALUES (1, 'UserList 1'), (2, 'UserList 2'), (3, 'UserList 3');
 INSERT INTO Department VALUES (1, 0, 'Department 1'), (4, 1, 'Department 4'), (6, 4, 'Department 6');
-INSERT INTO Location VALUES (1, 0, 'Location 1'), (3, 1, 'Location 3');
+INSERT INTO Location VALUES (1, 0, 'Location 1'), (3, 1, 'Location 3'), (5, 3, 'Location 5');
 INSERT INTO PicImage VALUES (11, 'PicImage 11'), (12, 'PicImage 12');
 INSERT INTO Personnel VALUES (11, 4, 12, 'Personnel 11'), (12, 6, 11, 'Personnel 12'), (15, 1, 0, 'Personnel 15');
 INSERT INTO Equipment VALUES (11, 3, 'Equipment 11'), (12, 1, 'Equipment 12');
