@@ -12,7 +12,6 @@ Usage: python3 sqlserver.py FOLDER [--port 1433] [--user Admin] [--password 123]
 import argparse
 import datetime
 import re
-import socket
 import socketserver
 import sqlite3
 import struct
@@ -239,7 +238,6 @@ class Reader:
 
 class Session(socketserver.BaseRequestHandler):
     def setup(self):
-        self.request.setsockopt(socket.IPPROTO_TCP, socket.TCP_NODELAY, 1)
         self.packet_size, self.db, self.fmtonly, self.browse, self.bulk_table = 4096, None, False, False, None
 
     # packets
