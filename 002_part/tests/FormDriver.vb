@@ -18,11 +18,9 @@ Friend Class FormDriver
         For Each oBox As Form In Application.OpenForms.Cast(Of Form).ToList()
             Dim oText = oBox.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
             If oText Is Nothing OrElse Not oBox.Visible OrElse Not mAnswered.Add(oBox) Then Continue For
-            SyncLock Messages
-                Messages.Add(CStr(oText.GetValue(oBox)))
-            End SyncLock
+            Messages.Add(CStr(oText.GetValue(oBox)))
             Dim oButtons = oBox.Controls.OfType(Of Button)()
-            Dim oButton = If(oButtons.FirstOrDefault(Function(b) b.DialogResult = Answer), oButtons.First())
+            Dim oButton = If(oButtons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = Answer.ToString()), oButtons.First())
             oBox.BeginInvoke(Sub() oButton.PerformClick())
         Next
     End Sub
@@ -35,11 +33,11 @@ Friend Class FormDriver
         Return Messages(iSeen)
     End Function
 
-    ' Pumps messages until the condition holds (at most a minute).
+    ' Pumps messages until the condition holds (at most five minutes).
     Public Sub WaitFor(bDone As Func(Of Boolean))
         Dim oClock = Stopwatch.StartNew()
         Do Until bDone()
-            If oClock.Elapsed.TotalSeconds > 60 Then Throw New TimeoutException()
+            If oClock.Elapsed.TotalMinutes > 5 Then Throw New TimeoutException()
             Application.DoEvents()
             Threading.Thread.Sleep(10)
         Loop

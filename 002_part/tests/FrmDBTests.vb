@@ -36,4 +36,18 @@ Public Class FrmDBTests
             End With
         End Using
     End Sub
+
+    <Fact>
+    Public Sub NoToTheConfirmationLeavesTheFormAsItWas()
+        Using oDriver As New FormDriver With {.Answer = DialogResult.No}
+            With oDriver.Form
+                .TxtAccessPath.Text = "door.mdb"
+                .TxtDataBaseName.Text = "door"
+                Assert.StartsWith("此操作将会覆盖SQL Server数据库中的原有数据", oDriver.Click(.BuTransform))
+                Assert.Equal("转换", .BuTransform.Text)
+                Assert.False(.TxtSQLPath.ReadOnly)
+                Assert.Equal("待机", .LblTip.Text)
+            End With
+        End Using
+    End Sub
 End Class

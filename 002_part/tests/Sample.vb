@@ -5,6 +5,7 @@ Friend Class Sample
 
     Public Shared ReadOnly Stubs As String = FindStubs(AppDomain.CurrentDomain.BaseDirectory)
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private mServer As Process
 
     Public Sub New()
         Run("python3", Path.Combine(Stubs, "sample", "make.py"), Folder).WaitForExit()
@@ -35,11 +36,11 @@ Friend Class Sample
         Return "127.0.0.1," & iPort
     End Function
 
-    Private mServer As Process
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        If mServer IsNot Nothing AndAlso Not mServer.HasExited Then mServer.Kill()
-        If mServer IsNot Nothing Then mServer.WaitForExit()
+        If mServer IsNot Nothing Then
+            If Not mServer.HasExited Then mServer.Kill()
+            mServer.WaitForExit()
+        End If
         Directory.Delete(Folder, True)
     End Sub
 
