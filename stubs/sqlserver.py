@@ -335,12 +335,12 @@ class Session(socketserver.BaseRequestHandler):
         database = field(68).decode("utf-16-le") or "master"
         self.packet_size = max(512, min(struct.unpack("<I", data[8:12])[0] or 4096, 32767))
         if (user, password) != (self.server.user, self.server.password):
-            return self.error(18456, "Login failed for user '%s'." % user, 14) + self.done(DONE_ERROR), False
+            return self.error(18456, "Login failed for user '%s'." % user, 14) + self.done(DONE_ERROR, None), False
         try:
             self.db = sqlite3.connect("file:%s/%s.db?mode=rw" % (self.server.folder, database), uri=True,
                                       isolation_level=None, timeout=60, check_same_thread=False)
         except sqlite3.Error:
-            return self.error(4060, 'Cannot open database "%s" requested by the login. The login failed.' % database, 11) + self.done(DONE_ERROR), False
+            return self.error(4060, 'Cannot open database "%s" requested by the login. The login failed.' % database, 11) + self.done(DONE_ERROR, None), False
         self.db.create_function("object_id", 1, object_id)
         self.db.create_function("_binary", 2, to_binary)
         self.db.create_function("_nchar", 2, to_nchar)
