@@ -26,7 +26,9 @@ Namespace Global.System.Data.OleDb
             mConnection.Open()
             Try
                 ' SQLite reads the file only when asked; a file that is no database fails here.
-                CreateCommand().Command("Select count(*) From sqlite_master").ExecuteScalar()
+                Dim oCheck = CreateCommand()
+                oCheck.CommandText = "Select count(*) From sqlite_master"
+                oCheck.ExecuteScalar()
             Catch
                 Close()
                 Throw
@@ -52,9 +54,9 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         ' The SQLite command for CommandText; Jet's "Select Top N ..." becomes "... Limit N".
-        Friend Function Command(Optional sText As String = Nothing) As SqliteCommand
+        Private Function Command() As SqliteCommand
             Dim oCommand = mConnection.CreateCommand()
-            oCommand.CommandText = Text.RegularExpressions.Regex.Replace(If(sText, CommandText),
+            oCommand.CommandText = Text.RegularExpressions.Regex.Replace(CommandText,
                 "^\s*Select\s+Top\s+(\d+)\s+(.*)$", "Select $2 Limit $1",
                 Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
             Return oCommand
