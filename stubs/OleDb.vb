@@ -62,24 +62,31 @@ Namespace Global.System.Data.OleDb
             Return oCommand
         End Function
 
+        ' Each SQLite command is disposed when done with, so that Close releases the file as Jet does.
         Public Function ExecuteScalar() As Object
-            Return Command().ExecuteScalar()
+            Using oCommand = Command()
+                Return oCommand.ExecuteScalar()
+            End Using
         End Function
 
         Public Function ExecuteNonQuery() As Integer
-            Return Command().ExecuteNonQuery()
+            Using oCommand = Command()
+                Return oCommand.ExecuteNonQuery()
+            End Using
         End Function
 
         Public Function ExecuteReader() As OleDbDataReader
-            Return New OleDbDataReader(Command().ExecuteReader())
+            Return New OleDbDataReader(Command())
         End Function
     End Class
 
     Public Class OleDbDataReader
+        Private ReadOnly mCommand As SqliteCommand
         Private ReadOnly mReader As SqliteDataReader
 
-        Friend Sub New(oReader As SqliteDataReader)
-            mReader = oReader
+        Friend Sub New(oCommand As SqliteCommand)
+            mCommand = oCommand
+            mReader = oCommand.ExecuteReader()
         End Sub
 
         Public Function Read() As Boolean
@@ -112,6 +119,7 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Close()
             mReader.Close()
+            mCommand.Dispose()
         End Sub
     End Class
 
