@@ -73,7 +73,11 @@ Public Class FrmDB
         ' The count on CardList only succeeds if the file has that table; a file without it throws
         ' here.
         oCmd.CommandText = "Select count(*) from CardList"
-        iID = oCmd.ExecuteScalar()
+        Try
+            iID = oCmd.ExecuteScalar()
+        Finally
+            oDBAccess.Close()
+        End Try
 
         MsgBox("连接数据库完毕！", MsgBoxStyle.Information, "提示")
     End Sub
@@ -111,9 +115,12 @@ Public Class FrmDB
         End Try
         oCmd = oDBSQL.CreateCommand
         oCmd.CommandText = "Select count(*) from CardList"
-        iID = oCmd.ExecuteScalar()
+        Try
+            iID = oCmd.ExecuteScalar()
+        Finally
+            oDBSQL.Close()
+        End Try
         oCmd = Nothing
-        oDBSQL.Close()
         MsgBox("连接测试正常！", MsgBoxStyle.Information, "提示")
     End Sub
 
@@ -230,6 +237,7 @@ Public Class FrmDB
             mDBSQL.Open()
         Catch ex As Exception
             MsgBox("连接数据库时发生错误！" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "错误")
+            mDBAccess.Close()
             SetOver()
             Exit Sub
         End Try
@@ -327,10 +335,10 @@ ExitTransform:
         mSpan = mStopW.Elapsed
         ' Minutes wraps at 60, and Milliseconds / 10 gives hundredths. Example: 65.437 s shows as
         ' "01:05.44".
-        Dim sOk As String = "数据迁移完毕，总耗时：" & String.Format("{0:00}:{1:00}.{2:00}", mSpan.Minutes, mSpan.Seconds, mSpan.Milliseconds / 10)
+        Dim sOk As String = If(mTransform, "数据迁移完毕", "数据迁移未完成") & "，总耗时：" & String.Format("{0:00}:{1:00}.{2:00}", mSpan.Minutes, mSpan.Seconds, mSpan.Milliseconds / 10)
         SetTip(sOk)
         AddLog(sOk)
-        SetOver(True)
+        SetOver(mTransform)
     End Sub
 
     '名称匹配事务完毕后删除临时创建的字段
@@ -393,8 +401,12 @@ ExitTransform:
         sSqlArr(3) = "Delete From EmplOfElevators"
 
         For i As Integer = 0 To 3
-            oCmd.CommandText = sSqlArr(i)
-            oCmd.ExecuteNonQuery()
+            Try
+                oCmd.CommandText = sSqlArr(i)
+                oCmd.ExecuteNonQuery()
+            Catch ex As Exception
+                AddLog("表格：" & Mid(sSqlArr(i), 13) & "不存在，跳过！")
+            End Try
         Next
     End Sub
 #End Region
@@ -1135,7 +1147,9 @@ ExitTransform:
                 Try
                     bulkcpy.WriteToServer(oDataSetTmp.Tables(sTableName))
                 Catch ex As Exception
-                    Console.WriteLine(ex.Message)
+                    MsgBox("导入数据表[" & sTableName & "]失败！" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "错误")
+                    mTransform = False
+                    Exit Sub
                 End Try
             End Using
         End Using
@@ -1251,7 +1265,9 @@ ExitTransform:
                             Try
                                 bulkcpy.WriteToServer(oDataSetTmp.Tables(oDBName(i)))
                             Catch ex As Exception
-                                Console.WriteLine(ex.Message)
+                                MsgBox("导入数据表[" & oDBName(i) & "]失败！" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "错误")
+                                mTransform = False
+                                Return oDataSetTmp
                             End Try
                         End Using
                     End Using
@@ -1296,11 +1312,11 @@ ExitTransform:
             sSQL = "ALTER TABLE [SystemInfo] ADD [SystemValueByte] binary(200)"
             oCmdAccess.CommandText = sSQL
             oCmdAccess.ExecuteNonQuery()
-            '复制值到又创建的列
-            sSQL = "Update  [SystemInfo] Set [SystemValueByte]=[SystemValue]"
-            oCmdAccess.CommandText = sSQL
-            oCmdAccess.ExecuteNonQuery()
         End If
+        '复制值到又创建的列
+        sSQL = "Update  [SystemInfo] Set [SystemValueByte]=[SystemValue]"
+        oCmdAccess.CommandText = sSQL
+        oCmdAccess.ExecuteNonQuery()
 
         '查找ACCESS版本信息
         sSQL = "Select * from SystemInfo where SystemKey = 'DataBaseVer'"
@@ -1325,11 +1341,11 @@ ExitTransform:
             sSQL = "ALTER TABLE [SystemInfo] ADD [SystemValueByte] binary(200)"
             oCmdSQL.CommandText = sSQL
             oCmdSQL.ExecuteNonQuery()
-            '复制值到又创建的列
-            sSQL = "Update  [SystemInfo] Set [SystemValueByte]=cast([SystemValue] as binary(200))"
-            oCmdSQL.CommandText = sSQL
-            oCmdSQL.ExecuteNonQuery()
         End If
+        '复制值到又创建的列
+        sSQL = "Update  [SystemInfo] Set [SystemValueByte]=cast([SystemValue] as binary(200))"
+        oCmdSQL.CommandText = sSQL
+        oCmdSQL.ExecuteNonQuery()
 
 
         sSQL = "Select * from SystemInfo  where SystemKey = 'DataBaseVer'"

@@ -2,7 +2,8 @@ Public Class TransformTests
     Private Const Confirm As String = "此操作将会覆盖SQL Server数据库中的原有数据，进行操作前，请SQL Server备份数据库，请确认是否进行？"
     Private Const TempColumns As String = "Select count(*) From sqlite_master m, pragma_table_info(m.name) p Where m.type = 'table' And (p.name Like 'Access_%' Or p.name In ('TmpFlag', 'SystemValueByte'))"
 
-    ' Fills the form for the sample, clicks 转换, confirms and waits for the end of the run.
+    ' Fills the form for the sample, clicks 转换, confirms and waits for the end of the run; returns
+    ' the run's first box, if any.
     Private Shared Function Transform(oSample As Sample, oDriver As FormDriver, sAddress As String, Optional bStop As Boolean = False) As String
         With oDriver.Form
             .TxtAccessPath.Text = oSample.AccessPath
@@ -10,9 +11,9 @@ Public Class TransformTests
             .TxtDataBaseName.Text = "door"
             Assert.Equal(Confirm, oDriver.Click(.BuTransform))
             If bStop Then .BuTransform.PerformClick()
-            oDriver.WaitFor(Function() oDriver.Messages.Count > 1 AndAlso .BuTransform.Enabled AndAlso .BuTransform.Text = "转换")
+            oDriver.WaitFor(Function() .BuTransform.Enabled AndAlso .BuTransform.Text = "转换")
             Assert.False(.TxtSQLPath.ReadOnly)
-            Return oDriver.Messages(1)
+            Return oDriver.Messages.ElementAtOrDefault(1)
         End With
     End Function
 
@@ -23,6 +24,9 @@ Public Class TransformTests
     <Fact>
     Public Sub TransformMigratesTheSampleRenumbered()
         Using oSample As New Sample, oDriver As New FormDriver
+            ' An earlier run left its copy of SystemValue in the Access file, since then changed.
+            oSample.Scalar("door.mdb", "Alter Table SystemInfo Add SystemValueByte binary(200)")
+            oSample.Scalar("door.mdb", "Update SystemInfo Set SystemValueByte = Replace(SystemValue, 'Access', 'Old')")
             Assert.Equal("数据转换完毕！", Transform(oSample, oDriver, oSample.StartServer()))
             Using oTables As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & oSample.AccessPath)
                 oTables.Open()
@@ -52,10 +56,37 @@ Public Class TransformTests
     <Fact>
     Public Sub StopEndsTheRunBetweenSteps()
         Using oSample As New Sample, oDriver As New FormDriver
-            Assert.Equal("数据转换完毕！", Transform(oSample, oDriver, oSample.StartServer(), True))
+            Assert.Null(Transform(oSample, oDriver, oSample.StartServer(), True))
+            Assert.StartsWith("数据迁移未完成", oDriver.Form.LblTip.Text)
             Assert.True(oDriver.Form.Psbar.Value < 11)
             Assert.Equal(0L, oSample.Scalar("door.db", "Select count(*) From ElevatorRecord"))
             Assert.Equal(0L, oSample.Scalar("door.db", TempColumns))
+        End Using
+    End Sub
+
+    ' The Access table holds a value twice that SQL Server keeps unique: MultiVerify goes through
+    ' the renumbering copy, CardList through the plain one.
+    <Theory>
+    <InlineData("MultiVerify", "DoorID")>
+    <InlineData("CardList", "Name")>
+    Public Sub FailedBulkCopyStopsTheRun(sTable As String, sColumn As String)
+        Using oSample As New Sample, oDriver As New FormDriver
+            oSample.Scalar("door.mdb", "Insert Into " & sTable & " (" & sColumn & ") Select " & sColumn & " From " & sTable)
+            oSample.Scalar("door.db", "Create Unique Index Unique" & sColumn & " On " & sTable & " (" & sColumn & ")")
+            Assert.StartsWith("导入数据表[" & sTable & "]失败！", Transform(oSample, oDriver, oSample.StartServer()))
+            Assert.Equal(2, oDriver.Messages.Count)
+            Assert.StartsWith("数据迁移未完成", oDriver.Form.LblTip.Text)
+            Assert.Equal(0L, oSample.Scalar("door.db", "Select count(*) From ElevatorRecord"))
+            Assert.Equal(0L, oSample.Scalar("door.db", TempColumns))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingElevatorTableIsSkipped()
+        Using oSample As New Sample, oDriver As New FormDriver
+            oSample.Scalar("door.db", "Drop Table ElevatorPorts")
+            Assert.Equal("数据转换完毕！", Transform(oSample, oDriver, oSample.StartServer()))
+            Assert.Equal(1L, oSample.Scalar("door.db", "Select count(*) From ElevatorRecord"))
         End Using
     End Sub
 
