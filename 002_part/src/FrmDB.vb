@@ -53,7 +53,7 @@ Public Class FrmDB
 
     '连接数据库
     Private Sub ButConnect_Click(sender As Object, e As EventArgs) Handles ButConnect.Click
-        Dim iID As Integer
+        Dim iCount As Integer
         Dim oCmd As OleDb.OleDbCommand
         Dim oDBAccess As OleDb.OleDbConnection
 
@@ -74,7 +74,7 @@ Public Class FrmDB
         ' here.
         oCmd.CommandText = "Select count(*) from CardList"
         Try
-            iID = oCmd.ExecuteScalar()
+            iCount = oCmd.ExecuteScalar()
         Finally
             oDBAccess.Close()
         End Try
@@ -99,7 +99,7 @@ Public Class FrmDB
     Private Sub ButTestConnectSQL_Click(sender As Object, e As EventArgs) Handles ButTestConnectSQL.Click
         Dim oDBSQL As SqlClient.SqlConnection
         Dim oCmd As SqlClient.SqlCommand
-        Dim iID As Integer
+        Dim iCount As Integer
 
         If TxtDataBaseName.Text.Length = 0 Then
             MsgBox("请输入数据库连接信息！", MsgBoxStyle.Critical, "提示")
@@ -116,7 +116,7 @@ Public Class FrmDB
         oCmd = oDBSQL.CreateCommand
         oCmd.CommandText = "Select count(*) from CardList"
         Try
-            iID = oCmd.ExecuteScalar()
+            iCount = oCmd.ExecuteScalar()
         Finally
             oDBSQL.Close()
         End Try
@@ -223,12 +223,12 @@ Public Class FrmDB
 
     '转换数据库
     Private Sub TransformDB()
-        Dim mStopW As System.Diagnostics.Stopwatch
-        Dim mSpan As TimeSpan
+        Dim oStopW As System.Diagnostics.Stopwatch
+        Dim oSpan As TimeSpan
 
         IniPsbar()
-        mStopW = New System.Diagnostics.Stopwatch
-        mStopW.Start()
+        oStopW = New System.Diagnostics.Stopwatch
+        oStopW.Start()
 
         mDBAccess = New System.Data.OleDb.OleDbConnection(GetAccessConnectString)
         mDBSQL = New SqlClient.SqlConnection(GetSQLServerConnectString)
@@ -331,11 +331,11 @@ ExitTransform:
         mDataSet = Nothing
         mDBAccess = Nothing
         mDBSQL = Nothing
-        mStopW.Stop()
-        mSpan = mStopW.Elapsed
+        oStopW.Stop()
+        oSpan = oStopW.Elapsed
         ' Minutes wraps at 60, and Milliseconds / 10 gives hundredths. Example: 65.437 s shows as
         ' "01:05.44".
-        Dim sOk As String = If(mTransform, "数据迁移完毕", "数据迁移未完成") & "，总耗时：" & String.Format("{0:00}:{1:00}.{2:00}", mSpan.Minutes, mSpan.Seconds, mSpan.Milliseconds / 10)
+        Dim sOk As String = If(mTransform, "数据迁移完毕", "数据迁移未完成") & "，总耗时：" & String.Format("{0:00}:{1:00}.{2:00}", oSpan.Minutes, oSpan.Seconds, oSpan.Milliseconds / 10)
         SetTip(sOk)
         AddLog(sOk)
         SetOver(mTransform)
@@ -816,7 +816,7 @@ ExitTransform:
         Dim mySpan As TimeSpan
         Dim sTmp As String = String.Empty
         Dim sSQL As String
-        Dim sTableName As String
+        Dim sConstraintName As String
         oCmd = mDBSQL.CreateCommand
         'Access表中迁移的表都有相关ID（例如UserID等），赋值到SqlServer中表的列为Access_ID中。现在把SQL Server表中的TragetCol 对应SourceCol的数据更新为他们的相同Access_TargetCol的值
 
@@ -841,7 +841,7 @@ ExitTransform:
             Exit Sub
         End Try
 
-        sTableName = String.Empty
+        sConstraintName = String.Empty
         sSQL = String.Empty
         ' One statement remaps every row. The target column holds an Access ID, which is looked up
         ' in the parent's Access_<SourceCol> column and replaced by that parent row's new ID.
@@ -863,10 +863,10 @@ ExitTransform:
         sTmp = sTmp & "命令执行完毕：" & String.Format("{0:00}:{1:00}.{2:00}", mySpan.Minutes, mySpan.Seconds, mySpan.Milliseconds / 10)
         '删除列
         oCmd.CommandText = "select a.name from sysobjects a left join syscomments b on a.id = b.id where a.parent_obj= object_id('" & sTargetTableName & "') and a.name like '%Tmp%' "
-        sTableName = oCmd.ExecuteScalar
-        If sTableName.Length > 0 Then
+        sConstraintName = oCmd.ExecuteScalar
+        If sConstraintName.Length > 0 Then
             ' Without the COLUMN keyword, ALTER TABLE ... DROP treats the name as a constraint.
-            oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP " & sTableName
+            oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP " & sConstraintName
             oCmd.ExecuteNonQuery()
         End If
         oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP COLUMN [TmpFlag] "
@@ -883,7 +883,7 @@ ExitTransform:
         Dim mySpan As TimeSpan
         Dim sTmp As String = String.Empty
         Dim sSQL As String
-        Dim sTableName As String
+        Dim sConstraintName As String
 
         oCmd = mDBSQL.CreateCommand
         'Access表中迁移的表都有相关ID（例如UserID等），赋值到SqlServer中表的列为Access_ID中。现在把SQL Server表中的TragetCol 对应SourceCol的数据更新为他们的相同Access_TargetCol的值
@@ -903,7 +903,7 @@ ExitTransform:
             oCmd.ExecuteNonQuery()
         End If
 
-        sTableName = String.Empty
+        sConstraintName = String.Empty
         sSQL = String.Empty
         Dim tran As SqlClient.SqlTransaction = Nothing
         Dim iTargetKeyColFlag As Integer
@@ -941,9 +941,9 @@ ExitTransform:
         sTmp = sTmp & "命令执行完毕：" & String.Format("{0:00}:{1:00}.{2:00}", mySpan.Minutes, mySpan.Seconds, mySpan.Milliseconds / 10)
         '删除列
         oCmd.CommandText = "select a.name from sysobjects a left join syscomments b on a.id = b.id where a.parent_obj= object_id('" & sTargetTableName & "') and a.name like '%Tmp%' "
-        sTableName = oCmd.ExecuteScalar
-        If sTableName.Length > 0 Then
-            oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP " & sTableName
+        sConstraintName = oCmd.ExecuteScalar
+        If sConstraintName.Length > 0 Then
+            oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP " & sConstraintName
             oCmd.ExecuteNonQuery()
         End If
         oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP COLUMN [TmpFlag] "
@@ -956,7 +956,7 @@ ExitTransform:
     '信息会写入到mDBSQL数据库
     Private Sub TableTransform(sTableName As String, sIDName As String, Optional bDefaultTable As Boolean = False)
         '结构是：Access表中存放的ID列作为SQLServer对应的字段的名称为Access加上原来名称（如Access_UserID）
-        Dim sCmd As String
+        Dim sLog As String
         Dim oCmd As SqlClient.SqlCommand
         oCmd = mDBSQL.CreateCommand
         oCmd.CommandTimeout = 500
@@ -1019,23 +1019,23 @@ ExitTransform:
 
         Dim iColFlag() As Integer
         ReDim iColFlag(iColMaxIndex)
-        Dim mStopW As System.Diagnostics.Stopwatch
-        Dim mSpan As TimeSpan
-        mStopW = New System.Diagnostics.Stopwatch
-        mStopW.Start()
+        Dim oStopW As System.Diagnostics.Stopwatch
+        Dim oSpan As TimeSpan
+        oStopW = New System.Diagnostics.Stopwatch
+        oStopW.Start()
 
         oCmdSource.CommandText = "Select Count(*) as C1 From " & sTableName
         Dim iCount As Integer
 
         iCount = oCmdSource.ExecuteScalar
 
-        sCmd = "正在导入表：" & sTableName & ",需要处理的行数：" & iCount & "。 "
-        SetTip(sCmd)
+        sLog = "正在导入表：" & sTableName & ",需要处理的行数：" & iCount & "。 "
+        SetTip(sLog)
 
         ' When Access has no rows, a default table's row 1 keeps its SQL Server values.
         If iCount = 0 Then
-            sCmd = sCmd & "无需导入数据。"
-            AddLog(sCmd)
+            sLog = sLog & "无需导入数据。"
+            AddLog(sLog)
             Exit Sub
         End If
 
@@ -1088,8 +1088,8 @@ ExitTransform:
             oCmdSource.CommandText = "Select Count(*) as C1 From " & sTableName & " Where " & sIDName & " <> 1"
             iCount = oCmdSource.ExecuteScalar
             If iCount = 0 Then
-                sCmd = sCmd & "无需导入数据。"
-                AddLog(sCmd)
+                sLog = sLog & "无需导入数据。"
+                AddLog(sLog)
                 Exit Sub
             End If
             oCmdSource.CommandText = "Select * From " & sTableName & " Where " & sIDName & " <> 1"
@@ -1106,11 +1106,11 @@ ExitTransform:
             oDataTable = oDataSetTmp.Tables(sTableName)
 
         End If
-        mStopW.Stop()
-        mSpan = mStopW.Elapsed
+        oStopW.Stop()
+        oSpan = oStopW.Elapsed
         '通过直接引用Reader 的列顺序方式，把数据传当DataTable
 
-        mStopW.Start()
+        oStopW.Start()
         Dim oNewRow As DataRow
         While oReader.Read()
             oNewRow = oDataTable.NewRow
@@ -1130,11 +1130,11 @@ ExitTransform:
         oReader = Nothing
         oDataTable = Nothing
 
-        mStopW.Stop()
-        mSpan = mStopW.Elapsed
+        oStopW.Stop()
+        oSpan = oStopW.Elapsed
         '批量插入
 
-        mStopW.Start()
+        oStopW.Start()
         ' The bulk copy uses its own connection, opened with the same connection string, outside
         ' the transaction-free mDBSQL commands above.
         Using oNewConn As New System.Data.SqlClient.SqlConnection(GetSQLServerConnectString)
@@ -1154,11 +1154,11 @@ ExitTransform:
             End Using
         End Using
 
-        mStopW.Stop()
-        mSpan = mStopW.Elapsed
-        sCmd = sCmd & "导入数据库完毕:" & String.Format("{0:00}:{1:00}.{2:00}", mSpan.Minutes, mSpan.Seconds, mSpan.Milliseconds / 10) & "，"
+        oStopW.Stop()
+        oSpan = oStopW.Elapsed
+        sLog = sLog & "导入数据库完毕:" & String.Format("{0:00}:{1:00}.{2:00}", oSpan.Minutes, oSpan.Seconds, oSpan.Milliseconds / 10) & "，"
 
-        AddLog(sCmd)
+        AddLog(sLog)
         oDataSetTmp.Dispose()
         oDataSetTmp = Nothing
         oBuilder = Nothing
@@ -1166,19 +1166,19 @@ ExitTransform:
 
     End Sub
 
-    '转换数据库中字符串组oDBName 中的表，信息会写入到mDBSQL数据库
-    Private Function TableTransform(oDBName() As String) As DataSet
+    '转换数据库中字符串组sTableNames 中的表，信息会写入到mDBSQL数据库
+    Private Function TableTransform(sTableNames() As String) As DataSet
         Dim oCmd As SqlClient.SqlCommand
         oCmd = mDBSQL.CreateCommand
 
         '删除除SQl Server表中数据
-        For i As Integer = 0 To oDBName.Length - 1
+        For i As Integer = 0 To sTableNames.Length - 1
             Try
-                oCmd.CommandText = "Delete From " & oDBName(i)
+                oCmd.CommandText = "Delete From " & sTableNames(i)
                 oCmd.ExecuteNonQuery()
             Catch ex As Exception
-                AddLog("表格：" & oDBName(i) & "不存在，跳过！")
-                oDBName(i) = String.Empty
+                AddLog("表格：" & sTableNames(i) & "不存在，跳过！")
+                sTableNames(i) = String.Empty
             End Try
         Next
 
@@ -1195,38 +1195,38 @@ ExitTransform:
         Dim oDataAdapter As SqlClient.SqlDataAdapter
         Dim oBuilder As SqlCommandBuilder
 
-        Dim mStopW As System.Diagnostics.Stopwatch
-        Dim mSpan As TimeSpan
-        mStopW = New System.Diagnostics.Stopwatch
+        Dim oStopW As System.Diagnostics.Stopwatch
+        Dim oSpan As TimeSpan
+        oStopW = New System.Diagnostics.Stopwatch
 
         oCmdInsert.CommandTimeout = 500
-        Dim sTableName As String
-        For i As Integer = 0 To oDBName.Length - 1
+        Dim sLog As String
+        For i As Integer = 0 To sTableNames.Length - 1
 
-            If oDBName(i).Length > 0 Then
-                mStopW.Reset()
-                mStopW.Start()
-                oCmdSource.CommandText = "Select Count(*) as C1 From " & oDBName(i)
+            If sTableNames(i).Length > 0 Then
+                oStopW.Reset()
+                oStopW.Start()
+                oCmdSource.CommandText = "Select Count(*) as C1 From " & sTableNames(i)
                 Dim iCount As Integer
                 iCount = oCmdSource.ExecuteScalar
 
-                sTableName = "正在导入表：" & oDBName(i) & "，需要处理的行数：" & iCount & "。"
-                SetTip(sTableName)
+                sLog = "正在导入表：" & sTableNames(i) & "，需要处理的行数：" & iCount & "。"
+                SetTip(sLog)
 
                 If iCount > 0 Then
-                    oCmdInsert.CommandText = "Select * From " & oDBName(i)
+                    oCmdInsert.CommandText = "Select * From " & sTableNames(i)
                     oDataAdapter = New SqlClient.SqlDataAdapter(oCmdInsert)
                     oBuilder = New SqlClient.SqlCommandBuilder(oDataAdapter)
                     ' This runs after the delete above, so the table holds only the schema and the
                     ' new rows come solely from Access.
-                    oDataAdapter.Fill(oDataSetTmp, oDBName(i))
+                    oDataAdapter.Fill(oDataSetTmp, sTableNames(i))
                     Dim oDataTable As DataTable
-                    oDataTable = oDataSetTmp.Tables(oDBName(i))
+                    oDataTable = oDataSetTmp.Tables(sTableNames(i))
 
                     ' 字段的名称对应数据表oDataTable 的对应位置   
                     Dim iColFlag() As Integer
                     ReDim iColFlag(oDataTable.Columns.Count - 1)
-                    oCmdSource.CommandText = "Select * From " & oDBName(i)
+                    oCmdSource.CommandText = "Select * From " & sTableNames(i)
                     Dim oReader As OleDb.OleDbDataReader
                     oReader = oCmdSource.ExecuteReader
                     For k As Integer = 0 To oDataTable.Columns.Count - 1
@@ -1235,11 +1235,11 @@ ExitTransform:
                         iColFlag(k) = oReader.GetOrdinal(oDataTable.Columns(k).ColumnName)
                     Next
 
-                    mStopW.Stop()
-                    mSpan = mStopW.Elapsed
+                    oStopW.Stop()
+                    oSpan = oStopW.Elapsed
                     '通过直接引用Reader 的列顺序方式，把数据传当DataTable
 
-                    mStopW.Start()
+                    oStopW.Start()
                     Dim oNewRow As DataRow
                     While oReader.Read()
                         oNewRow = oDataTable.NewRow
@@ -1253,37 +1253,37 @@ ExitTransform:
                     oReader = Nothing
                     oDataTable = Nothing
 
-                    mStopW.Stop()
-                    mSpan = mStopW.Elapsed
+                    oStopW.Stop()
+                    oSpan = oStopW.Elapsed
                     '批量插入
 
-                    mStopW.Start()
+                    oStopW.Start()
                     Using oNewConn As New System.Data.SqlClient.SqlConnection(GetSQLServerConnectString)
                         oNewConn.Open()
                         Using bulkcpy As New SqlClient.SqlBulkCopy(oNewConn)
-                            bulkcpy.DestinationTableName = "dbo." & oDBName(i)
+                            bulkcpy.DestinationTableName = "dbo." & sTableNames(i)
                             Try
-                                bulkcpy.WriteToServer(oDataSetTmp.Tables(oDBName(i)))
+                                bulkcpy.WriteToServer(oDataSetTmp.Tables(sTableNames(i)))
                             Catch ex As Exception
-                                MsgBox("导入数据表[" & oDBName(i) & "]失败！" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "错误")
+                                MsgBox("导入数据表[" & sTableNames(i) & "]失败！" & vbCrLf & ex.Message, MsgBoxStyle.Critical, "错误")
                                 mTransform = False
                                 Return oDataSetTmp
                             End Try
                         End Using
                     End Using
 
-                    mStopW.Stop()
-                    mSpan = mStopW.Elapsed
-                    sTableName = sTableName & "导入数据库完毕:" & String.Format("{0:00}:{1:00}.{2:00}", mSpan.Minutes, mSpan.Seconds, mSpan.Milliseconds / 10) & "。"
+                    oStopW.Stop()
+                    oSpan = oStopW.Elapsed
+                    sLog = sLog & "导入数据库完毕:" & String.Format("{0:00}:{1:00}.{2:00}", oSpan.Minutes, oSpan.Seconds, oSpan.Milliseconds / 10) & "。"
                     ' Drops the copied rows before moving to the next table, so only one table's
                     ' data is held in memory at a time.
-                    oDataSetTmp.Tables.Remove(oDBName(i))
+                    oDataSetTmp.Tables.Remove(sTableNames(i))
                 Else
-                    mStopW.Stop()
-                    mSpan = mStopW.Elapsed
-                    sTableName = sTableName & "无需导入数据:" & String.Format("{0:00}:{1:00}.{2:00}", mSpan.Minutes, mSpan.Seconds, mSpan.Milliseconds / 10)
+                    oStopW.Stop()
+                    oSpan = oStopW.Elapsed
+                    sLog = sLog & "无需导入数据:" & String.Format("{0:00}:{1:00}.{2:00}", oSpan.Minutes, oSpan.Seconds, oSpan.Milliseconds / 10)
                 End If
-                AddLog(sTableName)
+                AddLog(sLog)
             End If
         Next
         oBuilder = Nothing
