@@ -400,7 +400,7 @@ ExitTransform:
         sSqlArr(2) = "Delete From ElevatorPorts"
         sSqlArr(3) = "Delete From EmplOfElevators"
 
-        For i As Integer = 0 To 3
+        For i As Integer = 0 To sSqlArr.Length - 1
             Try
                 oCmd.CommandText = sSqlArr(i)
                 oCmd.ExecuteNonQuery()
@@ -841,8 +841,6 @@ ExitTransform:
             Exit Sub
         End Try
 
-        sConstraintName = String.Empty
-        sSQL = String.Empty
         ' One statement remaps every row. The target column holds an Access ID, which is looked up
         ' in the parent's Access_<SourceCol> column and replaced by that parent row's new ID.
         ' Example: Personnel.DepartmentID 7 matches the Department row with Access_DeptID 7 and
@@ -882,7 +880,6 @@ ExitTransform:
         Dim oStopW As Stopwatch
         Dim mySpan As TimeSpan
         Dim sTmp As String = String.Empty
-        Dim sSQL As String
         Dim sConstraintName As String
 
         oCmd = mDBSQL.CreateCommand
@@ -903,8 +900,6 @@ ExitTransform:
             oCmd.ExecuteNonQuery()
         End If
 
-        sConstraintName = String.Empty
-        sSQL = String.Empty
         Dim tran As SqlClient.SqlTransaction = Nothing
         Dim iTargetKeyColFlag As Integer
         Dim iSourceKeyColFlag As Integer
@@ -1057,7 +1052,7 @@ ExitTransform:
             sColName = oDataTable.Columns(i).ColumnName
             If sColName = sIDName Then
                 ' -1 marks the ID column; the iColFlag(i) >= 0 tests below rely on it.
-                iColFlag(i) = "-1"
+                iColFlag(i) = -1
             ElseIf sColName = sAccessName Then
                 iColFlag(i) = oReader.GetOrdinal(sIDName)
                 iAccessColIndex = iColFlag(i)
