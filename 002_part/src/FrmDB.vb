@@ -23,32 +23,32 @@ Public Class FrmDB
     End Sub
 
     Private Function GetAccessConnectString() As String
-        Dim oStrBulider As OleDb.OleDbConnectionStringBuilder
-        oStrBulider = New OleDb.OleDbConnectionStringBuilder
+        Dim oStrBuilder As OleDb.OleDbConnectionStringBuilder
+        oStrBuilder = New OleDb.OleDbConnectionStringBuilder
         ' Jet 4.0 opens .mdb files and is available only to 32-bit processes.
-        oStrBulider("Provider") = "Microsoft.Jet.OLEDB.4.0"
-        oStrBulider("Data Source") = TxtAccessPath.Text
-        oStrBulider("User Id") = "Admin"
-        GetAccessConnectString = oStrBulider.ConnectionString
+        oStrBuilder("Provider") = "Microsoft.Jet.OLEDB.4.0"
+        oStrBuilder("Data Source") = TxtAccessPath.Text
+        oStrBuilder("User Id") = "Admin"
+        GetAccessConnectString = oStrBuilder.ConnectionString
     End Function
 
     Private Function GetSQLServerConnectString() As String
-        Dim oStrBulider As SqlClient.SqlConnectionStringBuilder
-        oStrBulider = New SqlClient.SqlConnectionStringBuilder
+        Dim oStrBuilder As SqlClient.SqlConnectionStringBuilder
+        oStrBuilder = New SqlClient.SqlConnectionStringBuilder
         ' The timeout is in seconds.
-        oStrBulider("Connect Timeout") = 10
+        oStrBuilder("Connect Timeout") = 10
         ' Accepts the "host,port" form used in the default text.
-        oStrBulider("server") = TxtSQLPath.Text
-        oStrBulider("database") = TxtDataBaseName.Text
+        oStrBuilder("server") = TxtSQLPath.Text
+        oStrBuilder("database") = TxtDataBaseName.Text
 
         If RadWindow.Checked Then
-            oStrBulider("Integrated Security") = "SSPI" '使用Windows账号验证
-            oStrBulider("Persist Security Info") = "true" '使用Windows账号验证
+            oStrBuilder("Integrated Security") = "SSPI" '使用Windows账号验证
+            oStrBuilder("Persist Security Info") = "true" '使用Windows账号验证
         Else
-            oStrBulider("uid") = TxtDBUser.Text
-            oStrBulider("password") = TxtDBPassword.Text
+            oStrBuilder("uid") = TxtDBUser.Text
+            oStrBuilder("password") = TxtDBPassword.Text
         End If
-        GetSQLServerConnectString = oStrBulider.ConnectionString
+        GetSQLServerConnectString = oStrBuilder.ConnectionString
     End Function
 
     '连接数据库
@@ -1064,13 +1064,13 @@ ExitTransform:
         '处理默认的第一行数据（或者第二行数据）
         If bDefaultTable Then
             If oReader.Read Then
-                Dim aDefaulRows() As DataRow
-                aDefaulRows = oDataTable.Select(sIDName & " = 1")
-                If aDefaulRows.Count > 0 Then
+                Dim aDefaultRows() As DataRow
+                aDefaultRows = oDataTable.Select(sIDName & " = 1")
+                If aDefaultRows.Count > 0 Then
                     For i As Integer = 0 To oDataTable.Columns.Count - 1
                         ' The Access ID is also copied into the Access_ column here, so row 1 can
                         ' be matched by UpdateTableCol like any other row.
-                        If iColFlag(i) >= 0 Then aDefaulRows(0)(i) = oReader(iColFlag(i))
+                        If iColFlag(i) >= 0 Then aDefaultRows(0)(i) = oReader(iColFlag(i))
                     Next
                 End If
             End If
@@ -1294,7 +1294,7 @@ ExitTransform:
         Dim oReaderA As OleDb.OleDbDataReader
         Dim oReaderS As SqlClient.SqlDataReader
         Dim iIndex As Integer
-        Dim iLenth As Integer
+        Dim iLength As Integer
         Dim iDataBaseVerA As Integer '数据库版本
         Dim iDataBaseVerS As Integer '数据库版本
         Dim btValue() As Byte
@@ -1321,9 +1321,9 @@ ExitTransform:
         If oReaderA.Read Then
             ReDim btValue(400)
             ' The column is binary(200), so at most 200 of the 399 requested bytes come back.
-            ' iLenth is the count actually read.
-            iLenth = oReaderA.GetBytes(iIndex, 0, btValue, 0, 399)
-            iDataBaseVerA = GetSystemInfo(btValue, iLenth)
+            ' iLength is the count actually read.
+            iLength = oReaderA.GetBytes(iIndex, 0, btValue, 0, 399)
+            iDataBaseVerA = GetSystemInfo(btValue, iLength)
         End If
         oReaderA.Close()
         oReaderA = Nothing
@@ -1349,8 +1349,8 @@ ExitTransform:
         iIndex = oReaderS.GetOrdinal("SystemValueByte")
         If oReaderS.Read Then
             ReDim btValue(400)
-            iLenth = oReaderS.GetBytes(iIndex, 0, btValue, 0, 399)
-            iDataBaseVerS = GetSystemInfo(btValue, iLenth)
+            iLength = oReaderS.GetBytes(iIndex, 0, btValue, 0, 399)
+            iDataBaseVerS = GetSystemInfo(btValue, iLength)
         End If
         oReaderS.Close()
         oReaderS = Nothing
