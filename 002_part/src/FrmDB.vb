@@ -813,15 +813,15 @@ ExitTransform:
     Private Sub UpdateTableCol(sTargetTableName As String, sTargetCol As String, sSourceTableName As String, sSourceCol As String)
         Dim oCmd As SqlClient.SqlCommand
         Dim oStopW As Stopwatch
-        Dim mySpan As TimeSpan
-        Dim sTmp As String = String.Empty
+        Dim oSpan As TimeSpan
+        Dim sLog As String
         Dim sSQL As String
         Dim sConstraintName As String
         oCmd = mDBSQL.CreateCommand
         'Access表中迁移的表都有相关ID（例如UserID等），赋值到SqlServer中表的列为Access_ID中。现在把SQL Server表中的TragetCol 对应SourceCol的数据更新为他们的相同Access_TargetCol的值
 
-        sTmp = "更新表：[" & sTargetTableName & "] 中字段 [" & sTargetCol & "]"
-        SetTip(sTmp)
+        sLog = "更新表：[" & sTargetTableName & "] 中字段 [" & sTargetCol & "]"
+        SetTip(sLog)
         oCmd.CommandTimeout = 500
 
         '初始化临时列
@@ -837,7 +837,7 @@ ExitTransform:
                 oCmd.ExecuteNonQuery()
             End If
         Catch ex As Exception
-            AddLog(sTmp & "失败，因为表不存在！")
+            AddLog(sLog & "失败，因为表不存在！")
             Exit Sub
         End Try
 
@@ -857,8 +857,8 @@ ExitTransform:
         oCmd.CommandText = sSQL
         oCmd.ExecuteNonQuery()
         oStopW.Stop()
-        mySpan = oStopW.Elapsed
-        sTmp = sTmp & "命令执行完毕：" & String.Format("{0:00}:{1:00}.{2:00}", mySpan.Minutes, mySpan.Seconds, mySpan.Milliseconds / 10)
+        oSpan = oStopW.Elapsed
+        sLog = sLog & "命令执行完毕：" & String.Format("{0:00}:{1:00}.{2:00}", oSpan.Minutes, oSpan.Seconds, oSpan.Milliseconds / 10)
         '删除列
         oCmd.CommandText = "select a.name from sysobjects a left join syscomments b on a.id = b.id where a.parent_obj= object_id('" & sTargetTableName & "') and a.name like '%Tmp%' "
         sConstraintName = oCmd.ExecuteScalar
@@ -870,7 +870,7 @@ ExitTransform:
         oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP COLUMN [TmpFlag] "
         oCmd.ExecuteNonQuery()
         oCmd = Nothing
-        AddLog(sTmp)
+        AddLog(sLog)
     End Sub
 
     '通过字段匹配方式更新表中字段
@@ -878,8 +878,8 @@ ExitTransform:
     Private Sub UpdateTableCol(sTargetTableName As String, sTargetCol As String, oSourceTable As DataTable, sSourceCol As String, sSourceCompare As String)
         Dim oCmd As SqlClient.SqlCommand
         Dim oStopW As Stopwatch
-        Dim mySpan As TimeSpan
-        Dim sTmp As String = String.Empty
+        Dim oSpan As TimeSpan
+        Dim sLog As String
         Dim sConstraintName As String
 
         oCmd = mDBSQL.CreateCommand
@@ -887,8 +887,8 @@ ExitTransform:
 
         oStopW = New System.Diagnostics.Stopwatch
         oStopW.Start()
-        sTmp = "更新表：[" & sTargetTableName & "] 中字段 [" & sTargetCol & "]，需循环数:" & oSourceTable.Rows.Count
-        SetTip(sTmp)
+        sLog = "更新表：[" & sTargetTableName & "] 中字段 [" & sTargetCol & "]，需循环数:" & oSourceTable.Rows.Count
+        SetTip(sLog)
         oCmd.CommandTimeout = 500
 
         '初始化临时列
@@ -932,8 +932,8 @@ ExitTransform:
         oCmd = mDBSQL.CreateCommand
 
         oStopW.Stop()
-        mySpan = oStopW.Elapsed
-        sTmp = sTmp & "命令执行完毕：" & String.Format("{0:00}:{1:00}.{2:00}", mySpan.Minutes, mySpan.Seconds, mySpan.Milliseconds / 10)
+        oSpan = oStopW.Elapsed
+        sLog = sLog & "命令执行完毕：" & String.Format("{0:00}:{1:00}.{2:00}", oSpan.Minutes, oSpan.Seconds, oSpan.Milliseconds / 10)
         '删除列
         oCmd.CommandText = "select a.name from sysobjects a left join syscomments b on a.id = b.id where a.parent_obj= object_id('" & sTargetTableName & "') and a.name like '%Tmp%' "
         sConstraintName = oCmd.ExecuteScalar
@@ -944,7 +944,7 @@ ExitTransform:
         oCmd.CommandText = "ALTER TABLE [" & sTargetTableName & "] DROP COLUMN [TmpFlag] "
         oCmd.ExecuteNonQuery()
         oCmd = Nothing
-        AddLog(sTmp)
+        AddLog(sLog)
     End Sub
 
     '转换表名称为sTableName的表，此表有对应的主键列sIDName，此列的数据值=ID，如是主列合并表，则ID不能=1
